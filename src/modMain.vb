@@ -168,7 +168,7 @@ Module modMain
                 oRick.SetLocate(SCREEN_X, oRick.Y)
             End If
             If (oRick.X + oRick.Width > SCREEN_X + SCREEN_W) Then
-                oRick.SetLocate(SCREEN_X + SCREEN_W - 32 - oRick.Height, oRick.Y)
+                oRick.SetLocate(SCREEN_X + SCREEN_W - oRick.Width, oRick.Y)
             End If
             If (oRick.Y < SCREEN_Y) Then
                 oRick.SetLocate(oRick.X, SCREEN_Y)
@@ -286,11 +286,11 @@ Module modMain
                 vW1 = oBlock(i).Width
                 vH1 = oBlock(i).Height
                 vN = 0
-                ' The test uses strict inequalities, so edges that only touch do not count as a
-                ' hit. The lowest index wins when several overlap.
-                If ((vX2 > vX1 And vX2 < vX1 + vW1 Or vX1 > vX2 And vX1 < vX2 + vW2) _
+                ' Edges that only touch do not count as a hit, while boxes at the same place do.
+                ' The lowest index wins when several overlap.
+                If ((vX2 >= vX1 And vX2 < vX1 + vW1 Or vX1 > vX2 And vX1 < vX2 + vW2) _
                     And _
-                    (vY2 > vY1 And vY2 < vY1 + vH1 Or vY1 > vY2 And vY1 < vY2 + vH2) _
+                    (vY2 >= vY1 And vY2 < vY1 + vH1 Or vY1 > vY2 And vY1 < vY2 + vH2) _
                     ) Then
                     vN = i + 1
                     Exit For
@@ -327,9 +327,9 @@ Module modMain
                 vW1 = oBird(i).Width
                 vH1 = oBird(i).Height
                 vN = 0
-                If ((vX2 > vX1 And vX2 < vX1 + vW1 Or vX1 > vX2 And vX1 < vX2 + vW2) _
+                If ((vX2 >= vX1 And vX2 < vX1 + vW1 Or vX1 > vX2 And vX1 < vX2 + vW2) _
                     And _
-                    (vY2 > vY1 And vY2 < vY1 + vH1 Or vY1 > vY2 And vY1 < vY2 + vH2) _
+                    (vY2 >= vY1 And vY2 < vY1 + vH1 Or vY1 > vY2 And vY1 < vY2 + vH2) _
                     ) Then
                     vN = i + 1
                     Exit For
@@ -363,9 +363,9 @@ Module modMain
         vW1 = oItem.Width
         vH1 = oItem.Height
         vN = 0
-        If ((vX2 > vX1 And vX2 < vX1 + vW1 Or vX1 > vX2 And vX1 < vX2 + vW2) _
+        If ((vX2 >= vX1 And vX2 < vX1 + vW1 Or vX1 > vX2 And vX1 < vX2 + vW2) _
             And _
-            (vY2 > vY1 And vY2 < vY1 + vH1 Or vY1 > vY2 And vY1 < vY2 + vH2) _
+            (vY2 >= vY1 And vY2 < vY1 + vH1 Or vY1 > vY2 And vY1 < vY2 + vH2) _
             ) Then
             vN = 1
         End If
