@@ -19,6 +19,7 @@ Public Class DX
     Private Shared ReadOnly vGraphs As New List(Of Bitmap)
     Private Shared ReadOnly vSounds As New List(Of String)
     Private Shared ReadOnly vRandom As New Random()
+    Private Shared ReadOnly vBlackKey As New ImageAttributes()
 
     Public Shared Function SetWindowText(pText As String) As Integer
         vTitle = pText
@@ -31,6 +32,8 @@ Public Class DX
         AddHandler vForm.KeyDown, Sub(s, e) vKeys.Add(e.KeyCode)
         AddHandler vForm.KeyUp, Sub(s, e) vKeys.Remove(e.KeyCode)
         vBack = New Bitmap(640, 480)
+        ' Pure black is DxLib's transparent colour.
+        vBlackKey.SetColorKey(Color.Black, Color.Black)
         vForm.Show()
         Return 0
     End Function
@@ -70,7 +73,9 @@ Public Class DX
     Public Shared Function LoadGraph(pPath As String) As Integer
         Try
             ' A 32-bit copy, as the colour key works on that under Mono.
-            vGraphs.Add(New Bitmap(Image.FromFile(pPath.Replace("\"c, "/"c))))
+            Using vImage = Image.FromFile(pPath.Replace("\"c, "/"c))
+                vGraphs.Add(New Bitmap(vImage))
+            End Using
         Catch
             Return -1
         End Try
@@ -84,10 +89,8 @@ Public Class DX
 
     Public Shared Function DrawGraph(pX As Integer, pY As Integer, pHandle As Integer, pTransFlag As Integer) As Integer
         Dim vGraph = vGraphs(pHandle)
-        Dim vAttributes As New ImageAttributes()
-        ' Pure black is DxLib's transparent colour.
-        If (pTransFlag <> 0) Then vAttributes.SetColorKey(Color.Black, Color.Black)
-        vScreen.DrawImage(vGraph, New Rectangle(pX, pY, vGraph.Width, vGraph.Height), 0, 0, vGraph.Width, vGraph.Height, GraphicsUnit.Pixel, vAttributes)
+        vScreen.DrawImage(vGraph, New Rectangle(pX, pY, vGraph.Width, vGraph.Height), 0, 0, vGraph.Width, vGraph.Height, GraphicsUnit.Pixel,
+                          If(pTransFlag <> 0, vBlackKey, Nothing))
         Return 0
     End Function
 
