@@ -166,11 +166,17 @@ Public Class GameTests
         Init()
         GameInit()
         vRate = 200
-        ' Once Main has placed the ball, it goes where Rick rises to next frame.
-        Soon(Sub()
-                 oItem.SetLocate(oRick.X, oRick.Y - 1)
-                 Soon(Sub() Key(Keys.Escape))
-             End Sub)
+        ' Once Main has placed the ball, it is put on Rick until he catches it; then Esc ends the round.
+        Dim vTimer As New Timer With {.Interval = 1}
+        AddHandler vTimer.Tick, Sub()
+                                    If (vScore = 0) Then
+                                        oItem.SetLocate(oRick.X, oRick.Y)
+                                    Else
+                                        vTimer.Stop()
+                                        Key(Keys.Escape)
+                                    End If
+                                End Sub
+        vTimer.Start()
         modMain.Main()
         Assert.Equal({200, 255}, {vScore, vRate})
         Assert.Contains("res.wav 1", vOut.ToString())
