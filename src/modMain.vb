@@ -7,7 +7,7 @@ Module modMain
     ''' </summary>
     Public vHndRick(1) As Integer
     Public vHndBack As Integer
-    Public vHndBLock As Integer
+    Public vHndBlock As Integer
     Public vHndBird(1) As Integer
     Public vItem As Integer
     Public vHndTitle As Integer
@@ -58,7 +58,7 @@ Module modMain
         vHndTitle = ELoad("archive\title.bmp")
         vHndGameOver = ELoad("archive\gameover.bmp")
         vHndBack = ELoad("archive\Back.bmp")
-        vHndBLock = ELoad("archive\block.bmp")
+        vHndBlock = ELoad("archive\block.bmp")
         vHndBird(0) = ELoad("archive\acilesL.bmp")
         vHndBird(1) = ELoad("archive\acilesR.bmp")
         vItem = ELoad("archive\fball.bmp")
@@ -148,7 +148,7 @@ Module modMain
             Dim i As Integer
             For i = 0 To BLOCKS_MAX - 1
                 If (oBlock(i) IsNot Nothing) Then
-                    oBlock(i).Draw(vHndBLock)
+                    oBlock(i).Draw(vHndBlock)
                 End If
             Next
             Dim m As Integer = 0
