@@ -9,7 +9,7 @@ Module modMain
     Public vHndBack As Integer
     Public vHndBlock As Integer
     Public vHndBird(1) As Integer
-    Public vItem As Integer
+    Public vHndItem As Integer
     Public vHndTitle As Integer
     Public vHndGameOver As Integer
     Public vScore As Integer
@@ -61,7 +61,7 @@ Module modMain
         vHndBlock = ELoad("archive\block.bmp")
         vHndBird(0) = ELoad("archive\acilesL.bmp")
         vHndBird(1) = ELoad("archive\acilesR.bmp")
-        vItem = ELoad("archive\fball.bmp")
+        vHndItem = ELoad("archive\fball.bmp")
 
         vSHndBGM = EMLoad("archive\BGM.mp3")
         vSHndGet = EMLoad("archive\res.wav")
@@ -179,7 +179,7 @@ Module modMain
                 Exit Do
             End If
 
-            oItem.Draw(vItem)
+            oItem.Draw(vHndItem)
             For i = 0 To BIRDS_MAX - 1
                 oBird(i).MoveEx()
                 If (oBird(i).VX < 0) Then

@@ -52,7 +52,7 @@ Public Class GameTests
              End Sub)
         modStart.Main()
         Assert.Equal("ほし☆ぴり", vTitle)
-        Assert.DoesNotContain(-1, {vHndRick(0), vHndRick(1), vHndTitle, vHndGameOver, vHndBack, vHndBlock, vHndBird(0), vHndBird(1), vItem,
+        Assert.DoesNotContain(-1, {vHndRick(0), vHndRick(1), vHndTitle, vHndGameOver, vHndBack, vHndBlock, vHndBird(0), vHndBird(1), vHndItem,
                                    vSHndBGM, vSHndGet, vSHndRef, vSHndBreak})
         Assert.Equal(1, vExitStat)
         Assert.Empty(Application.OpenForms)
