@@ -190,9 +190,8 @@ Module modMain
             Next
 
             Dim j As Integer
-            ' The hit checks return an index plus 1, with 0 meaning no hit. CInt is needed because
-            ' they are declared without a return type.
-            j = CInt(CheckHitRickAndBird)
+            ' The hit checks return an index plus 1, with 0 meaning no hit.
+            j = CheckHitRickAndBird
             If (j > 0) Then
                 EMPlay(vSHndRef, 1)
                 ' If Rick's top is at or below the bird's vertical middle, vR becomes 1. Otherwise
@@ -204,7 +203,7 @@ Module modMain
                 End If
             End If
 
-            j = CInt(CheckHitRickAndBlock)
+            j = CheckHitRickAndBlock
             If (j > 0) Then
                 EMPlay(vSHndBreak, 1)
                 ' Breaking a block also resets the multiplier.

@@ -40,7 +40,7 @@ Public Class GameTests
 
     Private Shared Function HitAt(pX As Integer, pY As Integer, pCheck As Func(Of Object)) As Integer
         oRick.SetLocate(pX, pY)
-        Return CInt(pCheck())
+        Return pCheck()
     End Function
 
     <Fact>
